@@ -8,7 +8,7 @@ Imports System.IO
 ''' Every helper catches its own exceptions and reports failure only through a False return, so
 ''' callers must check the result.
 ''' </summary>
-Module DBFunctionFw
+Partial Module DBFunctionFw
     'データベースアクセス関連プログラム
     '使用例を参照
     Public cn1 As New OleDbConnection 'データベースコネクション
