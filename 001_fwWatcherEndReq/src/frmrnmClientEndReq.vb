@@ -6,7 +6,7 @@ Public Class frmrnmClientEndReq
     Dim EndRequestStab As String = "EndRequestStab"
     Dim ProcID As Int32
     Private Sub frmrnmClientEndReq_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        If UBound(System.Diagnostics.Process.GetProcessesByName(System.Diagnostics.Process.GetCurrentProcess.ProcessName)) <> 0 Then
+        If UBound(Array.FindAll(System.Diagnostics.Process.GetProcesses(), Function(P) ProgramName(P) = System.Diagnostics.Process.GetCurrentProcess.ProcessName)) <> 0 Then
             End
         End If
         ApPath = System.Windows.Forms.Application.StartupPath
@@ -41,7 +41,7 @@ Public Class frmrnmClientEndReq
         psc = Process.GetProcesses()
         ProcessAliveCheck = False
         For Each ps In psc
-            If ps.ProcessName = Mid(myName, 1, ExeLength - 4) Then
+            If ProgramName(ps) = Mid(myName, 1, ExeLength - 4) Then
                 ProcessID = ps.Id
                 ProcessAliveCheck = True
                 Exit For

@@ -108,7 +108,7 @@ Module fwWatcher
 
         ' GetProcessesByName includes this process, so UBound is 0 when it runs alone. With one
         ' other instance there are two entries and UBound is 1.
-        Pd1 = Process.GetProcessesByName(Process.GetCurrentProcess.ProcessName)
+        Pd1 = Array.FindAll(Process.GetProcesses(), Function(P) ProgramName(P) = Process.GetCurrentProcess.ProcessName)
         Total = UBound(Pd1)
         If Total <> 0 Then
             End
@@ -2143,7 +2143,7 @@ Module fwWatcher
         ProDs = Process.GetProcesses()
         ret = False
         For Each ProDW In ProDs
-            If ProDW.ProcessName = Mid(myName, 1, ExeLength - 4) Then
+            If ProgramName(ProDW) = Mid(myName, 1, ExeLength - 4) Then
                 ProcessID = ProDW.Id
                 ret = True
                 Exit For

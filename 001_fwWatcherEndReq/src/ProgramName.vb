@@ -1,0 +1,19 @@
+Imports System.IO
+
+Module ProgramNames
+    ''' <summary>
+    ''' The name a program's process goes by on Windows, the .exe name without its extension. Under
+    ''' Mono every program's process is the runtime's (mono-sgen), so there it is the name of the
+    ''' first .exe on the process's command line.
+    ''' </summary>
+    Public Function ProgramName(ByVal P As Process) As String
+        Try
+            Dim Exe As String = Array.Find(File.ReadAllText("/proc/" & P.Id & "/cmdline").Split(Chr(0)), Function(A) A.EndsWith(".exe"))
+            If Exe IsNot Nothing Then
+                Return Path.GetFileNameWithoutExtension(Exe)
+            End If
+        Catch ex As Exception
+        End Try
+        Return P.ProcessName
+    End Function
+End Module
