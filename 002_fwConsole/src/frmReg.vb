@@ -65,7 +65,7 @@ TheAgain:
             ' Restart only if this dialog paused the watcher, so a watcher that was not running
             ' stays stopped.
             SetReg("Software\FalsificationWatcher", "REG16", "21368954") 'Ver1.1.0で追加　再開OK
-            WkStr = ServerData.ApPath & "\fwWatcher.exe"
+            WkStr = System.IO.Path.Combine(ServerData.ApPath, "fwWatcher.exe")
             Call ProcessFork(True, WkStr, "fwWatcher.exe")
             MsgBox("登録処理終了しましたので監視を再開します。", , "fwConsole")
         End If
