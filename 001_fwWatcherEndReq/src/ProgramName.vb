@@ -12,8 +12,10 @@ Module ProgramNames
             If Exe IsNot Nothing Then
                 Return Path.GetFileNameWithoutExtension(Exe)
             End If
+            Return P.ProcessName
         Catch ex As Exception
+            ' The process has ended meanwhile.
+            Return ""
         End Try
-        Return P.ProcessName
     End Function
 End Module
