@@ -1,0 +1,23 @@
+''' <summary>fwWatcherEndReq's job, started as the README starts it.</summary>
+Public Class EndReqTests
+
+    <Fact>
+    Public Sub EndsARunningWatcherAndCleansTheControlFile()
+        Using W As New Watching()
+            Dim EndReq As Process = StartProgram("fwWatcherEndReq.exe")
+            Assert.True(WaitFor(Function() Running("fwWatcherEndReq")))
+            Assert.True(StartProgram("fwWatcherEndReq.exe").WaitForExit(15000))
+            Assert.True(EndReq.WaitForExit(30000))
+            Assert.True(W.Watcher.HasExited)
+            Assert.False(File.Exists(Sreg))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EndsWithoutAWatcherAndCleansTheControlFile()
+        StopAll("fwWatcher")
+        WriteSreg("REG16=21368954")
+        Assert.True(StartProgram("fwWatcherEndReq.exe").WaitForExit(30000))
+        Assert.False(File.Exists(Sreg))
+    End Sub
+End Class
