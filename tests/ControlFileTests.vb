@@ -20,5 +20,6 @@ Public Class ControlFileTests
         Assert.Equal("", GetReg(Key, "REG1"))
         Assert.Equal("two", GetReg(Key, "REG2"))
         Assert.Equal({"[REG]", "REG1=", "REG2=two"}, File.ReadAllLines(FileName))
+        File.Delete(FileName)
     End Sub
 End Class

@@ -174,7 +174,7 @@ Friend Class Clicker
         Dim Info As New ProcessStartInfo("bash", "-c 'exec 2>/dev/null; " & Command & "'") With {.UseShellExecute = False, .RedirectStandardOutput = True}
         Using P As Process = Process.Start(Info)
             Dim Out As String = P.StandardOutput.ReadToEnd()
-            P.WaitForExit()
+            P.WaitForExit(10000)
             Return Out
         End Using
     End Function
@@ -199,7 +199,7 @@ Friend Class WatchedDrive
 
     Private Shared Sub Run(ByVal Command As String)
         Using P As Process = Process.Start(New ProcessStartInfo("bash", "-c '" & Command & "'") With {.UseShellExecute = False})
-            P.WaitForExit()
+            P.WaitForExit(10000)
         End Using
     End Sub
 

@@ -60,7 +60,7 @@ Public Class WatcherTests
             Dim F As String = W.Folder & "/old.txt"
             File.WriteAllText(F, "x")
             Assert.True(WaitFor(Function() W.Logged("C", F)))
-            Process.Start("mv", F & " " & W.Folder & "/new.txt").WaitForExit()
+            Process.Start("mv", F & " " & W.Folder & "/new.txt").WaitForExit(10000)
             Assert.True(WaitFor(Function() LogRows().Any(Function(R) R(0) = "R" AndAlso R(1) = F AndAlso R(2) = W.Folder & "/new.txt")))
         End Using
     End Sub
@@ -70,7 +70,7 @@ Public Class WatcherTests
         Dim Dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))).FullName
         Dim Program As String = Dir & "/program.sh"
         File.WriteAllText(Program, "#!/bin/sh" & vbLf & "printf '%s\n' ""$@"" END >> " & Dir & "/args" & vbLf)
-        Process.Start("chmod", "+x " & Program).WaitForExit()
+        Process.Start("chmod", "+x " & Program).WaitForExit(10000)
         Using W As New Watching(Sub() Exec(MainDB, "INSERT INTO Program_Info VALUES ('" & Program & "', TRUE)"))
             Dim F As String = W.Folder & "/it's here.txt"
             File.WriteAllText(F, "x")
