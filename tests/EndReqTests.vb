@@ -5,7 +5,7 @@ Public Class EndReqTests
     Public Sub EndsARunningWatcherAndCleansTheControlFile()
         Using W As New Watching()
             Dim EndReq As Process = StartProgram("fwWatcherEndReq.exe")
-            Assert.True(WaitFor(Function() Running("fwWatcherEndReq")))
+            Assert.True(WaitFor(Function() Reg("REG27") <> ""))
             Assert.True(StartProgram("fwWatcherEndReq.exe").WaitForExit(15000))
             Assert.True(EndReq.WaitForExit(30000))
             Assert.True(W.Watcher.HasExited)

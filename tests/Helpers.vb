@@ -90,10 +90,6 @@ Module Helpers
         Return Process.Start(Info)
     End Function
 
-    Public Function Running(ByVal Name As String) As Boolean
-        Return Process.GetProcesses().Any(Function(P) fwWatcher.ProgramNames.ProgramName(P) = Name)
-    End Function
-
     Public Sub StopAll(ByVal Name As String)
         For Each P As Process In Process.GetProcesses().Where(Function(Q) fwWatcher.ProgramNames.ProgramName(Q) = Name)
             Try
