@@ -90,6 +90,16 @@ Module Helpers
         Return Process.Start(Info)
     End Function
 
+    ''' <summary>What a bash command prints, its errors left out.</summary>
+    Public Function Shell(ByVal Command As String) As String
+        Dim Info As New ProcessStartInfo("bash", "-c 'exec 2>/dev/null; " & Command & "'") With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        Using P As Process = Process.Start(Info)
+            Dim Out As String = P.StandardOutput.ReadToEnd()
+            P.WaitForExit(10000)
+            Return Out
+        End Using
+    End Function
+
     Public Sub StopAll(ByVal Name As String)
         For Each P As Process In Process.GetProcesses().Where(Function(Q) fwWatcher.ProgramNames.ProgramName(Q) = Name)
             Try
@@ -166,15 +176,6 @@ Friend Class Clicker
         Loop
     End Sub
 
-    Private Shared Function Shell(ByVal Command As String) As String
-        Dim Info As New ProcessStartInfo("bash", "-c 'exec 2>/dev/null; " & Command & "'") With {.UseShellExecute = False, .RedirectStandardOutput = True}
-        Using P As Process = Process.Start(Info)
-            Dim Out As String = P.StandardOutput.ReadToEnd()
-            P.WaitForExit(10000)
-            Return Out
-        End Using
-    End Function
-
     Public Sub Dispose() Implements IDisposable.Dispose
         Done = True
         Worker.Join(5000)
@@ -190,17 +191,11 @@ Friend Class WatchedDrive
     Public Sub New()
         Directory.CreateDirectory(Source)
         Directory.CreateDirectory(Root)
-        Run("umount " & Root & " 2>/dev/null; mount --bind " & Source & " " & Root)
-    End Sub
-
-    Private Shared Sub Run(ByVal Command As String)
-        Using P As Process = Process.Start(New ProcessStartInfo("bash", "-c '" & Command & "'") With {.UseShellExecute = False})
-            P.WaitForExit(10000)
-        End Using
+        Shell("umount " & Root & "; mount --bind " & Source & " " & Root)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Run("umount " & Root)
+        Shell("umount " & Root)
         Directory.Delete(Source, True)
     End Sub
 End Class
