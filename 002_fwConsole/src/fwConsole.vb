@@ -16,15 +16,16 @@ Module fwConsole
 
         ServerData.ApPath = Application.StartupPath
         ServerData.DBPath = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\FalsificationWatcher"
+        ServerData.DBFullPath = ServerData.DBPath & "\fwDatabase.fw"
         ServerData.DBName = "fwDatabase"
         '
-        If File.Exists(ServerData.DBPath & "\" & ServerData.DBName & ".fw") = False Then
+        If File.Exists(ServerData.DBFullPath) = False Then
             If MsgBox(Msg22, MsgBoxStyle.YesNo, ConsoleData.Title) <> MsgBoxResult.Yes Then
                 MsgBox(Msg221, , ConsoleData.Title)
                 End
             End If
             Directory.CreateDirectory(ServerData.DBPath)
-            DBFileMake(ServerData.DBPath & "\" & ServerData.DBName & ".fw")
+            DBFileMake(ServerData.DBFullPath)
         End If
         '
         ' With no Control row yet, FirstAccessDate is the time RegCheck would write.
