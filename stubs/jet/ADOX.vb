@@ -49,12 +49,13 @@ Namespace ADOX
                 Dim type As String = If(c.Type = DataTypeEnum.adInteger OrElse c.Type = DataTypeEnum.adBoolean, "INTEGER", "TEXT")
                 cols.Add("[" & c.Name & "] " & type & If(c.Attributes And ColumnAttributesEnum.adColNullable, "", " NOT NULL"))
             Next
-            Using cn As New SqliteConnection("Data Source=" & Catalog.File & ";Version=3")
-                cn.Open()
-                Using cmd As New SqliteCommand("CREATE TABLE [" & table.Name & "] (" & String.Join(", ", cols) & ")", cn)
-                    cmd.ExecuteNonQuery()
-                End Using
-            End Using
+            Dim cn As New OleDbConnection("Data Source=" & Catalog.File)
+            cn.Open()
+            Try
+                Call New OleDbCommand("CREATE TABLE [" & table.Name & "] (" & String.Join(", ", cols) & ")", cn).ExecuteNonQuery()
+            Finally
+                cn.Close()
+            End Try
         End Sub
 
         Public Sub Refresh()
