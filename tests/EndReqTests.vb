@@ -13,11 +13,14 @@ Public Class EndReqTests
         End Using
     End Sub
 
+    ''' <summary>Started through a wrapper whose command line names the .exe, as xvfb-run or timeout.</summary>
     <Fact>
-    Public Sub EndsWithoutAWatcherAndCleansTheControlFile()
+    Public Sub EndsWithoutAWatcherAndCleansTheControlFileWhenStartedThroughAWrapper()
         StopAll("fwWatcher")
         WriteSreg("REG16=21368954")
-        Assert.True(StartProgram("fwWatcherEndReq.exe").WaitForExit(30000))
+        Dim Info As New ProcessStartInfo("timeout", "60 mono """ & Path.Combine(Bin, "fwWatcherEndReq.exe") & """") With {.UseShellExecute = False}
+        Info.EnvironmentVariables("MONO_IOMAP") = "all"
+        Assert.True(Process.Start(Info).WaitForExit(30000))
         Assert.False(File.Exists(Sreg))
     End Sub
 End Class
