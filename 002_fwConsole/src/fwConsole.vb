@@ -68,6 +68,7 @@ Module fwConsole
         If ControlTbl.RegFlag = False Then
             Dim Reg As New frmReg
             Reg.ShowDialog()
+            Reg.Dispose()
         End If
         Application.Run(New frmMail)
     End Sub
