@@ -17,7 +17,8 @@ Public Class frmrnmClientEndReq
         Timer1.Enabled = True
     End Sub
     Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer1.Tick
-        If GetReg("Software\FalsificationWatcher", "REG27") <> "12546780" Then
+        ' A watcher that ended without answering leaves the request set: its process is gone.
+        If GetReg("Software\FalsificationWatcher", "REG27") <> "12546780" OrElse ProcessAliveCheck("fwWatcher.exe", Len("fwWatcher.exe"), ProcID) = False Then
             Timer1.Enabled = False
             Label1.Text = "fwWatcherを終了しました。"
             Label1.Left = (Me.Width - Label1.Width) / 2
