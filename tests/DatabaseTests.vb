@@ -12,6 +12,8 @@ Public Class DatabaseTests
         Assert.False(Console.DBOpen(Console.cn1, "junk", Dir, "1"))
         Assert.False(Watcher.DBOpen(Watcher.cn1, "missing", Dir, "1"))
         Assert.False(Watcher.DBOpen(Watcher.cn1, "junk", Dir, "1"))
+        Assert.False(Console.DBOpen(Console.cn1, "fwDatabase", Dir & "/missing", "1"))
+        Assert.False(Watcher.DBOpen(Watcher.cn1, "fwDatabase", Dir & "/missing", "1"))
     End Sub
 
     <Fact>
@@ -32,14 +34,15 @@ Public Class DatabaseTests
     End Sub
 
     <Fact>
-    Public Sub RecordUpdateWithoutWhereReplacesTheOneRow()
+    Public Sub RecordUpdateWithoutWhereReplacesTheOneRowAndKeepsItWhenTheNewOneFails()
         NewDatabase(Dir & "/fwDatabase.fw")
         Dim Count As Integer
         Assert.True(Console.DBOpen(Console.cn1, "fwDatabase", Dir, "1"))
         Assert.True(Console.RecordInsert(Console.cn1, Console.cmd1, Console.dr1, "fwDatabase", "Program_Info", "", "'/bin/a', TRUE", "2"))
         Assert.True(Console.RecordUpdate(Console.cn1, Console.cmd1, Console.dr1, "fwDatabase", "Program_Info", "", "", "'/bin/b', FALSE", "3"))
-        Assert.True(Console.RecordCountGet(Console.cn1, Console.cmd1, Console.dr1, "fwDatabase", "Program_Info", "", Count, "4"))
-        Assert.True(Console.DBClose(Console.cn1, "5"))
+        Assert.False(Console.RecordUpdate(Console.cn1, Console.cmd1, Console.dr1, "fwDatabase", "Program_Info", "", "", "'/bin/c'", "4"))
+        Assert.True(Console.RecordCountGet(Console.cn1, Console.cmd1, Console.dr1, "fwDatabase", "Program_Info", "", Count, "5"))
+        Assert.True(Console.DBClose(Console.cn1, "6"))
         Assert.Equal(1, Count)
         Assert.Equal({"/bin/b", "0"}, Query(Dir & "/fwDatabase.fw", "SELECT * FROM Program_Info", 2).Single())
     End Sub

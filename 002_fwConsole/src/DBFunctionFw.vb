@@ -40,16 +40,20 @@ Module DBFunctionFw
     Public Sub DBLock(ByVal DBPath As String, ByVal DBName As String, ByVal Sw As String)
 
         Dim FileName As String
+        Dim Num, Tries As Integer
         FileName = DBPath + "\" + DBName + ".lck"
         While (1)
             Try
                 If Sw = "Open" Then
-                    FileNum = FreeFile()
-                    FileOpen(FileNum, FileName, OpenMode.Append, OpenAccess.Default, OpenShare.LockReadWrite)
+                    Num = FreeFile()
+                    FileOpen(Num, FileName, OpenMode.Append, OpenAccess.Default, OpenShare.LockReadWrite)
+                    FileNum = Num
                 Else
                     FileClose(FileNum)
                 End If
-            Catch ex As Exception
+            Catch ex As Exception When Tries < 1000 And Not TypeOf ex Is DirectoryNotFoundException
+                'ロックの解放を約30秒待つ。フォルダがなければ待たずに例外を返す
+                Tries += 1
                 System.Threading.Thread.Sleep(30)
                 Continue While
             End Try
@@ -175,13 +179,17 @@ Module DBFunctionFw
     '-- UPDATE処理 エラーのトラップ
     Public Function RecordUpdate(ByRef cn As OleDbConnection, ByRef cmd As OleDbCommand, ByRef dr As OleDbDataReader, ByVal DBName As String, ByVal TableName As String, ByVal Where As String, ByVal SetValues As String, ByVal Values As String, ByVal Sno As String) As Boolean
 
+        Dim tr As OleDbTransaction = Nothing
         Try
             Dim sql As String
             If Where = "" Then
-                cmd = New OleDbCommand("DELETE FROM " + TableName, cn)
+                'DELETEとINSERTは一つのトランザクションで行い、INSERTの失敗で元のレコードを失わない
+                tr = cn.BeginTransaction()
+                cmd = New OleDbCommand("DELETE FROM " + TableName, cn, tr)
                 cmd.ExecuteNonQuery()
-                cmd = New OleDbCommand("INSERT INTO " + TableName + " values(" + Values & ")", cn)
+                cmd = New OleDbCommand("INSERT INTO " + TableName + " values(" + Values & ")", cn, tr)
                 cmd.ExecuteNonQuery()
+                tr.Commit()
             Else
                 sql = "UPDATE " + TableName
                 sql = sql + " SET " + SetValues
@@ -193,6 +201,7 @@ Module DBFunctionFw
 
         Catch ex As Exception
             'エラーの場合は、ここで処理を終了する
+            If tr IsNot Nothing Then tr.Rollback()
             RecordUpdate = False
         End Try
     End Function

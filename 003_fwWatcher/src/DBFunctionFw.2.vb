@@ -28,8 +28,8 @@ Partial Module DBFunctionFw
     Public dr22 As OleDbDataReader
 
     ''' <summary>
-    ''' Holds the one lock-file handle; while it is held, another DBLock "Open" keeps retrying until
-    ''' it is closed.
+    ''' Holds the one lock-file handle, set once the lock is taken; while it is held, another DBLock
+    ''' "Open" keeps retrying until it is closed, for about 30 s.
     ''' </summary>
     Public FileNum As Integer
 
@@ -40,24 +40,27 @@ Partial Module DBFunctionFw
 
     ''' <summary>
     ''' Sw "Open" takes the lock file with an exclusive share mode; any other value closes the
-    ''' handle in FileNum. Any failure is retried every 30 ms with no limit, so the call returns
-    ''' only once the step succeeds.
+    ''' handle in FileNum. A failure is retried every 30 ms for about 30 s; a missing folder, or a
+    ''' lock still held then, raises the exception.
     ''' </summary>
     Public Sub DBLock(ByVal DBPath As String, ByVal DBName As String, ByVal Sw As String)
         Dim LockFile As String
+        Dim Num, Tries As Integer
 
         LockFile = DBPath & "\" & DBName & ".lck"
         While True
             Try
                 If Sw = "Open" Then
-                    FileNum = FreeFile()
+                    Num = FreeFile()
                     ' Append mode creates the lock file when it is absent and never truncates it.
-                    FileOpen(FileNum, LockFile, OpenMode.Append, , OpenShare.LockReadWrite)
+                    FileOpen(Num, LockFile, OpenMode.Append, , OpenShare.LockReadWrite)
+                    FileNum = Num
                     Exit While
                 Else
                     FileClose(FileNum)
                 End If
-            Catch ex As Exception
+            Catch ex As Exception When Tries < 1000 And Not TypeOf ex Is DirectoryNotFoundException
+                Tries = Tries + 1
                 Thread.Sleep(30)    'Wait
                 GoTo P_Retry
             End Try
@@ -176,22 +179,26 @@ P_Retry:
     Public Function RecordUpdate(ByRef cn As OleDbConnection, ByRef cmd As OleDbCommand, _
         ByRef dr As OleDbDataReader, ByVal DBName As String, ByVal TableName As String, _
         ByVal Where As String, ByVal SetValues As String, ByVal Values As String, ByVal Sno As String) As Boolean
+        Dim tr As OleDbTransaction = Nothing
         Try
             'レコードの更新
             If Where = "" Then
                 ' With no Where, the table is emptied and refilled with the single row in Values,
-                ' and SetValues is ignored. If the insert fails, the table is left empty and False
-                ' is returned.
-                cmd = New OleDbCommand("DELETE FROM " & TableName, cn)
+                ' and SetValues is ignored. Both commit together: if the insert fails, the old rows
+                ' stay and False is returned.
+                tr = cn.BeginTransaction()
+                cmd = New OleDbCommand("DELETE FROM " & TableName, cn, tr)
                 cmd.ExecuteNonQuery()
-                cmd = New OleDbCommand("INSERT INTO " & TableName & " values(" & Values & ")", cn)
+                cmd = New OleDbCommand("INSERT INTO " & TableName & " values(" & Values & ")", cn, tr)
                 cmd.ExecuteNonQuery()
+                tr.Commit()
             Else
                 cmd = New OleDbCommand("UPDATE " & TableName & " SET " & SetValues & " WHERE " & Where, cn)
                 cmd.ExecuteNonQuery()
             End If
             RecordUpdate = True
         Catch
+            If tr IsNot Nothing Then tr.Rollback()
             RecordUpdate = False
         End Try
     End Function

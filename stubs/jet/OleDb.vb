@@ -42,6 +42,10 @@ Namespace System.Data.OleDb
             End If
         End Sub
 
+        Public Function BeginTransaction() As OleDbTransaction
+            Return New OleDbTransaction(Db.BeginTransaction())
+        End Function
+
         ''' <summary>The Data Source of a Jet connection string as a Linux path.</summary>
         Friend Shared Function DataSource(ByVal cs As String) As String
             For Each part As String In cs.Split(";"c)
@@ -61,6 +65,10 @@ Namespace System.Data.OleDb
             Command = New SqliteCommand(sql, connection.Db)
         End Sub
 
+        Public Sub New(ByVal sql As String, ByVal connection As OleDbConnection, ByVal transaction As OleDbTransaction)
+            Command = New SqliteCommand(sql, connection.Db, transaction.Tx)
+        End Sub
+
         Public Function ExecuteNonQuery() As Integer
             Return Command.ExecuteNonQuery()
         End Function
@@ -72,6 +80,22 @@ Namespace System.Data.OleDb
         Public Function ExecuteReader() As OleDbDataReader
             Return New OleDbDataReader(Command.ExecuteReader())
         End Function
+    End Class
+
+    Public Class OleDbTransaction
+        Friend ReadOnly Tx As SqliteTransaction
+
+        Friend Sub New(ByVal tx As SqliteTransaction)
+            Me.Tx = tx
+        End Sub
+
+        Public Sub Commit()
+            Tx.Commit()
+        End Sub
+
+        Public Sub Rollback()
+            Tx.Rollback()
+        End Sub
     End Class
 
     ''' <summary>
