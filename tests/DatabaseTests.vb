@@ -48,6 +48,18 @@ Public Class DatabaseTests
     End Sub
 
     <Fact>
+    Public Sub TheSlotFreeRecordGetFindsOnlyRowsThatExistAndLeavesTheTableFree()
+        NewDatabase(Dir & "/fwDatabase.fw")
+        Exec(Dir & "/fwDatabase.fw", "INSERT INTO Program_Info VALUES ('/bin/a', 1)")
+        Dim Cn As System.Data.OleDb.OleDbConnection = Nothing
+        Assert.True(fwWatcher.DBFunctionFw2.DBOpen(Cn, "fwDatabase", Dir, "1"))
+        Assert.True(fwWatcher.DBFunctionFw2.RecordGet(Cn, "fwDatabase", "Program_Info", "", 1, "2"))
+        Assert.False(fwWatcher.DBFunctionFw2.RecordGet(Cn, "fwDatabase", "Program_Info", "", 2, "3"))
+        Exec(Dir & "/fwDatabase.fw", "DELETE FROM Program_Info")
+        Assert.True(fwWatcher.DBFunctionFw2.DBClose(Cn, "4"))
+    End Sub
+
+    <Fact>
     Public Sub TheLogTableTakesTheRowLogWriteBuilds()
         fwWatcher.ClientData.DBPath = Dir
         fwWatcher.ClientData.LogfileName = "fwLogData"

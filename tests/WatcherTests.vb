@@ -215,4 +215,10 @@ Public Class WatcherTests
     Public Sub QuoteArgQuotesAsWindowsParsesArguments(ByVal Arg As String, ByVal Quoted As String)
         Assert.Equal(Quoted, CallPrivate(GetType(Fw), "QuoteArg", Arg))
     End Sub
+
+    <Fact>
+    Public Sub GetFracTextKeepsTheFolderForMarkAAndCutsAtTheReadMarkOtherwise()
+        Assert.Equal("C:\a\", fwWatcher.BLLibrsnFw.getFracText("C:\a\b.txt", "a", "a"))
+        Assert.Equal("C", fwWatcher.BLLibrsnFw.getFracText("C:\a\b.txt", "b", ":"))
+    End Sub
 End Class

@@ -8,7 +8,7 @@ Module BLLibrsnFw
         ' Moves Fnm to Fvn after creating a folder derived from Fnm. &H8 + &H2 is
         ' MOVEFILE_WRITE_THROUGH with MOVEFILE_COPY_ALLOWED: a move to another volume is done as
         ' copy and delete, the call returns only after the data is flushed, and an existing Fvn is
-        ' not replaced. The MoveFileEx result is not checked, and True is always returned.
+        ' not replaced. True is returned only when MoveFileEx succeeds.
         Dim chk As Boolean
         Dim fractn As String
         Dim drivetn As String
@@ -21,14 +21,12 @@ Module BLLibrsnFw
         TdPth = drivetn & ":" & fractn
         System.IO.Directory.CreateDirectory(TdPth)
         '
-        MoveFileEx(Fnm, Fvn, &H8 + &H2)
-        '
-        NameChange = True
+        NameChange = (MoveFileEx(Fnm, Fvn, &H8 + &H2) <> 0)
     End Function
     ''' <summary>
     ''' Keeps FullName up to and including its last backslash; with no backslash the kept text is
-    ''' empty. For a Mark other than "a", the result is the text before the first ReadMark in that
-    ''' part. For example, "C:\a\b.txt" with ReadMark ":" gives "C".
+    ''' empty. For Mark "a" the result is that kept text; for any other Mark, the text before the
+    ''' first ReadMark in that part. For example, "C:\a\b.txt" with ReadMark ":" gives "C".
     ''' </summary>
     Public Function getFracText(ByVal FullName As String, ByVal Mark As String, ByVal ReadMark As String) As String
         Dim iL, [iN], Lpoint As Integer
@@ -49,7 +47,7 @@ Module BLLibrsnFw
         End If
         '
         If Mark = "a" Then
-            FL = 0
+            FL = Len(sL) + 1
         Else
             iL = Len(sL)
             Lpoint = 0

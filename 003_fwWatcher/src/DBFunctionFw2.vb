@@ -77,9 +77,9 @@ Module DBFunctionFw2
         cmnd = Nothing
     End Function
     ''' <summary>
-    ''' Advances a reader over SELECT * Ndx times. On success the reader is left open and stays
-    ''' attached to cnn until the connection closes. On an exception it is closed and False is
-    ''' returned.
+    ''' Advances a reader over SELECT * Ndx times and closes it. True only when the Ndx-th row
+    ''' exists, so a negative Ndx or one past the last row gives False. On an exception it is
+    ''' closed and False is returned.
     ''' </summary>
     Public Function RecordGet(ByRef cnn As OleDbConnection, ByVal DBName As String, ByVal TName As String, ByVal sWhere As String, ByRef Ndx As Integer, ByVal callname As String) As Boolean
         Dim sSQLString As String
@@ -100,17 +100,17 @@ Module DBFunctionFw2
         '
         Try
             i = 0
-            Do Until i = Ndx
-                drdr.Read()
+            Do Until i = Ndx OrElse drdr.Read() = False
                 i = i + 1
             Loop
+            drdr.Close()
         Catch ex As Exception
             drdr.Close()
             RecordGet = False
             Exit Function
         End Try
         '
-        RecordGet = True
+        RecordGet = (i = Ndx)
 
         drdr = Nothing
         cmnd = Nothing

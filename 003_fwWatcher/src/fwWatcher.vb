@@ -1706,12 +1706,14 @@ Module fwWatcher
                         myMessage.From = New MailAddress(MailInfo.SenderAddr, MailInfo.SenderName)
                         myMessage.Subject = "Falsification Watcher Mail"
                         myMessage.Body = MB
-                        Dim smtpobj As System.Net.Mail.SmtpClient = New System.Net.Mail.SmtpClient()
-                        smtpobj.Host = MailInfo.SMTP
-                        smtpobj.Send(myMessage)
-                        myMessage.Dispose()
+                        Using smtpobj As System.Net.Mail.SmtpClient = New System.Net.Mail.SmtpClient()
+                            smtpobj.Host = MailInfo.SMTP
+                            smtpobj.Send(myMessage)
+                        End Using
                     End If
                 Catch ex As Exception
+                Finally
+                    myMessage.Dispose()
                 End Try
             End If
         End If
@@ -1919,12 +1921,14 @@ Module fwWatcher
                         myMessage.From = New MailAddress(MailInfo.SenderAddr, MailInfo.SenderName)
                         myMessage.Subject = "Falsification Watcher Mail"
                         myMessage.Body = MB
-                        Dim smtpobj As System.Net.Mail.SmtpClient = New System.Net.Mail.SmtpClient()
-                        smtpobj.Host = MailInfo.SMTP
-                        smtpobj.Send(myMessage)
-                        myMessage.Dispose()
+                        Using smtpobj As System.Net.Mail.SmtpClient = New System.Net.Mail.SmtpClient()
+                            smtpobj.Host = MailInfo.SMTP
+                            smtpobj.Send(myMessage)
+                        End Using
                     End If
                 Catch ex As Exception
+                Finally
+                    myMessage.Dispose()
                 End Try
             End If
         End If
@@ -2090,12 +2094,14 @@ Module fwWatcher
                         myMessage.From = New MailAddress(MailInfo.SenderAddr, MailInfo.SenderName)
                         myMessage.Subject = "Falsification Watcher Mail"
                         myMessage.Body = MB
-                        Dim smtpobj As System.Net.Mail.SmtpClient = New System.Net.Mail.SmtpClient()
-                        smtpobj.Host = MailInfo.SMTP
-                        smtpobj.Send(myMessage)
-                        myMessage.Dispose()
+                        Using smtpobj As System.Net.Mail.SmtpClient = New System.Net.Mail.SmtpClient()
+                            smtpobj.Host = MailInfo.SMTP
+                            smtpobj.Send(myMessage)
+                        End Using
                     End If
                 Catch ex As Exception
+                Finally
+                    myMessage.Dispose()
                 End Try
             End If
         End If
