@@ -182,10 +182,10 @@ Module fwWatcher
             '
             Dim EndReg As String = ""
             Dim CancelReg As String = ""
-            Dim Vcvc As String = ""
+            Dim StatusReg As String = ""
             '
-            rst = DestroyCheck(Vcvc, EndReg, CancelReg)
-            ' Vcvc receives the REG26 value; EndReg and CancelReg receive REG27 and REG15.
+            rst = DestroyCheck(StatusReg, EndReg, CancelReg)
+            ' StatusReg receives the REG26 value; EndReg and CancelReg receive REG27 and REG15.
             If rst = 1 Then
                 ' 終了コマンドあり
                 '
@@ -242,11 +242,11 @@ Module fwWatcher
                     '
                     If Kansizumi = True Then
                         ' Once monitoring has started, the end request set above is withdrawn and
-                        ' REG26 and REG16 are rewritten. Vcvc is updated too, so the status test
-                        ' below sees the new REG26 value in this same pass.
+                        ' REG26 and REG16 are rewritten. StatusReg is updated too, so the status
+                        ' test below sees the new REG26 value in this same pass.
                         EndReqFlag = False
                         SetReg("Software\FalsificationWatcher", "REG26", "85705432")
-                        Vcvc = "85705432"
+                        StatusReg = "85705432"
                         SetReg("Software\FalsificationWatcher", "REG16", "21368954")
                     End If
                 End If
@@ -274,7 +274,7 @@ Module fwWatcher
                 EndProcess()
             End If
             '
-            CurrentStatus = Vcvc
+            CurrentStatus = StatusReg
             ' KansiStart writes this REG26 value once watching has begun, so later passes come
             ' here and do not start it again. If REG16 holds the value tested just below, the
             ' process ends instead.
@@ -1384,14 +1384,14 @@ Module fwWatcher
     ''' the process.
     ''' </summary>
     Private Sub LogWrite(ByVal SE As FileSystemEventArgs, ByVal SETm As DateTime, ByVal Stgt As ListInfo_STR, ByVal Sw As Boolean)
-        Dim cqyc As AccessInfo_Str
+        Dim LogRec As AccessInfo_Str
         '
         If DBAccessAllow = False Then
             Exit Sub
         End If
-        cqyc.Kind = "X"
-        cqyc.FileName = ""
-        cqyc.NewFileName = ""
+        LogRec.Kind = "X"
+        LogRec.FileName = ""
+        LogRec.NewFileName = ""
         Dim FPC As String
         Dim bFPC As String
         '
@@ -1401,20 +1401,20 @@ Module fwWatcher
             Select Case SE.ChangeType
                 Case IO.WatcherChangeTypes.Changed
                     ' Update
-                    cqyc.Kind = "M"
+                    LogRec.Kind = "M"
                     ' Times are read from the file when the row is built, not when the event
                     ' arrived.
-                    cqyc.CreateDate = File.GetCreationTime(FPC)
-                    cqyc.UpdateDate = File.GetLastWriteTime(FPC)
-                    cqyc.DeleteDate = Now
-                    cqyc.FileName = FPC
-                    cqyc.NewFileName = FPC
+                    LogRec.CreateDate = File.GetCreationTime(FPC)
+                    LogRec.UpdateDate = File.GetLastWriteTime(FPC)
+                    LogRec.DeleteDate = Now
+                    LogRec.FileName = FPC
+                    LogRec.NewFileName = FPC
                     '
                     Dim dir1 As FileInfo = New FileInfo(FPC)
                     ' Length throws for a folder or a file already gone, leaving FileSize at its
                     ' default 0. The mail text treats size 0 as a folder.
                     Try
-                        cqyc.FileSize = dir1.Length		' ファイルの長さを取得
+                        LogRec.FileSize = dir1.Length		' ファイルの長さを取得
                     Catch ex As Exception
                     End Try
                     ' OperationDate becomes the latest of the queue time, creation time and
@@ -1422,48 +1422,48 @@ Module fwWatcher
                     ' s.
                     dir1 = Nothing
                     '
-                    If SETm < cqyc.CreateDate Then
-                        SETm = cqyc.CreateDate
+                    If SETm < LogRec.CreateDate Then
+                        SETm = LogRec.CreateDate
                     End If
-                    If SETm < cqyc.UpdateDate Then
-                        SETm = cqyc.UpdateDate
+                    If SETm < LogRec.UpdateDate Then
+                        SETm = LogRec.UpdateDate
                     End If
                 Case IO.WatcherChangeTypes.Created
                     ' Create
-                    cqyc.Kind = "C"
-                    cqyc.CreateDate = File.GetCreationTime(FPC)
-                    cqyc.UpdateDate = File.GetLastWriteTime(FPC)
-                    cqyc.DeleteDate = Now
-                    cqyc.FileName = FPC
-                    cqyc.NewFileName = FPC
+                    LogRec.Kind = "C"
+                    LogRec.CreateDate = File.GetCreationTime(FPC)
+                    LogRec.UpdateDate = File.GetLastWriteTime(FPC)
+                    LogRec.DeleteDate = Now
+                    LogRec.FileName = FPC
+                    LogRec.NewFileName = FPC
                     '
                     Dim dir1 As FileInfo = New FileInfo(FPC)
                     Try
-                        cqyc.FileSize = dir1.Length		' ファイルの長さを取得
+                        LogRec.FileSize = dir1.Length		' ファイルの長さを取得
                     Catch ex As Exception
                     End Try
                     dir1 = Nothing
                     '
-                    If SETm < cqyc.CreateDate Then
-                        SETm = cqyc.CreateDate
+                    If SETm < LogRec.CreateDate Then
+                        SETm = LogRec.CreateDate
                     End If
-                    If SETm < cqyc.UpdateDate Then
-                        SETm = cqyc.UpdateDate
+                    If SETm < LogRec.UpdateDate Then
+                        SETm = LogRec.UpdateDate
                     End If
                 Case IO.WatcherChangeTypes.Deleted
                     ' Delete
-                    cqyc.Kind = "D"
+                    LogRec.Kind = "D"
                     ' A deleted file has no times left to read, so all three dates are the write
                     ' time.
-                    cqyc.CreateDate = Now
-                    cqyc.UpdateDate = Now
-                    cqyc.DeleteDate = Now
-                    cqyc.FileName = FPC
-                    cqyc.NewFileName = FPC
-                    cqyc.FileSize = 0
+                    LogRec.CreateDate = Now
+                    LogRec.UpdateDate = Now
+                    LogRec.DeleteDate = Now
+                    LogRec.FileName = FPC
+                    LogRec.NewFileName = FPC
+                    LogRec.FileSize = 0
                     '
-                    If SETm < cqyc.CreateDate Then
-                        SETm = cqyc.CreateDate
+                    If SETm < LogRec.CreateDate Then
+                        SETm = LogRec.CreateDate
                     End If
                 Case IO.WatcherChangeTypes.Renamed
                 Case IO.WatcherChangeTypes.Created Or IO.WatcherChangeTypes.Deleted
@@ -1475,13 +1475,13 @@ Module fwWatcher
             bFPC = ""
             ' Workspace record: Kind "Y" with a fixed label as the file name, zero size and an
             ' empty target. Stgt is a copy, so clearing it leaves the caller's value unchanged.
-            cqyc.Kind = "Y"
-            cqyc.CreateDate = Now
-            cqyc.UpdateDate = Now
-            cqyc.DeleteDate = Now
-            cqyc.FileName = "Falsification Watcherワークエリア"
-            cqyc.NewFileName = "Falsification Watcherワークエリア"
-            cqyc.FileSize = 0
+            LogRec.Kind = "Y"
+            LogRec.CreateDate = Now
+            LogRec.UpdateDate = Now
+            LogRec.DeleteDate = Now
+            LogRec.FileName = "Falsification Watcherワークエリア"
+            LogRec.NewFileName = "Falsification Watcherワークエリア"
+            LogRec.FileSize = 0
             SETm = Now
             Stgt.TargetPath = ""
             Stgt.Status = False
@@ -1489,19 +1489,19 @@ Module fwWatcher
         End If
         '
         '
-        If cqyc.Kind <> "X" Then
+        If LogRec.Kind <> "X" Then
             ' ファイルテーブルの更新
-            cqyc.IR = 0
+            LogRec.IR = 0
             ' These fields get the same values on every row: 0, the write time, False and two
             ' NULLs.
-            cqyc.DR = Now
-            cqyc.BR = False
-            cqyc.SR1 = ""
-            cqyc.SR2 = ""
-            cqyc.TargetPath = Stgt.TargetPath
-            cqyc.WatchTarget = Stgt.Status
-            cqyc.TargetKind = Stgt.Kind
-            cqyc.OperationDate = SETm
+            LogRec.DR = Now
+            LogRec.BR = False
+            LogRec.SR1 = ""
+            LogRec.SR2 = ""
+            LogRec.TargetPath = Stgt.TargetPath
+            LogRec.WatchTarget = Stgt.Status
+            LogRec.TargetKind = Stgt.Kind
+            LogRec.OperationDate = SETm
             '
             Dim colname As String
             Dim colval As String
@@ -1510,55 +1510,55 @@ Module fwWatcher
             ' Values follow the column list in order. Text is quoted with inner single quotes
             ' doubled, so it's.txt becomes 'it''s.txt'. Empty text becomes NULL, and dates use the
             ' general format of the current culture.
-            colval = "'" & cqyc.Kind & "', "
-            colval = colval & "'" & Format(cqyc.CreateDate, "") & "', "
-            colval = colval & "'" & Format(cqyc.UpdateDate, "") & "', "
-            colval = colval & "'" & Format(cqyc.DeleteDate, "") & "', "
+            colval = "'" & LogRec.Kind & "', "
+            colval = colval & "'" & Format(LogRec.CreateDate, "") & "', "
+            colval = colval & "'" & Format(LogRec.UpdateDate, "") & "', "
+            colval = colval & "'" & Format(LogRec.DeleteDate, "") & "', "
             '
-            If cqyc.FileName <> "" Then
-                colval = colval & "'" & Replace(cqyc.FileName, "'", "''") & "', "
+            If LogRec.FileName <> "" Then
+                colval = colval & "'" & Replace(LogRec.FileName, "'", "''") & "', "
             Else
                 colval = colval & "NULL, "
             End If
-            colval = colval & cqyc.FileSize.ToString & ", "
-            If cqyc.NewFileName <> "" Then
-                colval = colval & "'" & Replace(cqyc.NewFileName, "'", "''") & "', "
+            colval = colval & LogRec.FileSize.ToString & ", "
+            If LogRec.NewFileName <> "" Then
+                colval = colval & "'" & Replace(LogRec.NewFileName, "'", "''") & "', "
             Else
                 colval = colval & "NULL, "
             End If
-            If cqyc.TargetPath <> "" Then
-                colval = colval & "'" & Replace(cqyc.TargetPath, "'", "''") & "', "
+            If LogRec.TargetPath <> "" Then
+                colval = colval & "'" & Replace(LogRec.TargetPath, "'", "''") & "', "
             Else
                 colval = colval & "NULL, "
             End If
-            If cqyc.WatchTarget = True Then
+            If LogRec.WatchTarget = True Then
                 colval = colval & "TRUE, "
             Else
                 colval = colval & "FALSE, "
             End If
-            If cqyc.TargetKind = True Then
+            If LogRec.TargetKind = True Then
                 colval = colval & "TRUE, "
             Else
                 colval = colval & "FALSE, "
             End If
-            colval = colval & cqyc.IR.ToString & ", "
-            colval = colval & "'" & Format(cqyc.DR, "") & "', "
-            If cqyc.BR = True Then
+            colval = colval & LogRec.IR.ToString & ", "
+            colval = colval & "'" & Format(LogRec.DR, "") & "', "
+            If LogRec.BR = True Then
                 colval = colval & "TRUE, "
             Else
                 colval = colval & "FALSE, "
             End If
-            If cqyc.SR1 <> "" Then
-                colval = colval & "'" & cqyc.SR1 & "', "
+            If LogRec.SR1 <> "" Then
+                colval = colval & "'" & LogRec.SR1 & "', "
             Else
                 colval = colval & "NULL, "
             End If
-            If cqyc.SR2 <> "" Then
-                colval = colval & "'" & cqyc.SR2 & "', "
+            If LogRec.SR2 <> "" Then
+                colval = colval & "'" & LogRec.SR2 & "', "
             Else
                 colval = colval & "NULL, "
             End If
-            colval = colval & "'" & Format(cqyc.OperationDate, "") & "'"
+            colval = colval & "'" & Format(LogRec.OperationDate, "") & "'"
             '
             DBMtx.WaitOne()
             ' Each row opens the log, inserts and closes it under DBMtx, so a write never overlaps
@@ -1587,8 +1587,8 @@ Module fwWatcher
                     ' Tab-separated fields: operation time, kind, creation, last-write and
                     ' deletion times, file name, size, new name, target path, then File or Dir.
                     ' Only the three paths go through QuoteArg; the time fields are not quoted.
-                    Param = cqyc.OperationDate.ToString & Chr(&H9) & cqyc.Kind & Chr(&H9) & cqyc.CreateDate.ToString & Chr(&H9) & cqyc.UpdateDate.ToString & Chr(&H9) & cqyc.DeleteDate.ToString & Chr(&H9) & QuoteArg(cqyc.FileName) & Chr(&H9) & cqyc.FileSize.ToString & Chr(&H9) & QuoteArg(cqyc.NewFileName) & Chr(&H9) & QuoteArg(cqyc.TargetPath) & Chr(&H9)
-                    If cqyc.TargetKind = True Then
+                    Param = LogRec.OperationDate.ToString & Chr(&H9) & LogRec.Kind & Chr(&H9) & LogRec.CreateDate.ToString & Chr(&H9) & LogRec.UpdateDate.ToString & Chr(&H9) & LogRec.DeleteDate.ToString & Chr(&H9) & QuoteArg(LogRec.FileName) & Chr(&H9) & LogRec.FileSize.ToString & Chr(&H9) & QuoteArg(LogRec.NewFileName) & Chr(&H9) & QuoteArg(LogRec.TargetPath) & Chr(&H9)
+                    If LogRec.TargetKind = True Then
                         Param = Param & "File"
                     Else
                         Param = Param & "Dir"
@@ -1646,62 +1646,62 @@ Module fwWatcher
                     End If
                     If Cnt = True Then
                         MB = "改竄種別："
-                        Select Case cqyc.Kind
+                        Select Case LogRec.Kind
                             Case "M"
                                 MB = MB & "変更" & Chr(&HD) & Chr(&HA)
-                                MB = MB & "改竄検知日時：" & cqyc.OperationDate.ToString & Chr(&HD) & Chr(&HA)
-                                MB = MB & "作成日時:" & cqyc.CreateDate.ToString & Chr(&HD) & Chr(&HA)
-                                MB = MB & "最終更新日時：" & cqyc.UpdateDate.ToString & Chr(&HD) & Chr(&HA)
+                                MB = MB & "改竄検知日時：" & LogRec.OperationDate.ToString & Chr(&HD) & Chr(&HA)
+                                MB = MB & "作成日時:" & LogRec.CreateDate.ToString & Chr(&HD) & Chr(&HA)
+                                MB = MB & "最終更新日時：" & LogRec.UpdateDate.ToString & Chr(&HD) & Chr(&HA)
                                 ' Size uses the current culture's digit grouping, for example
                                 ' 1234567 as 1,234,567.
-                                MB = MB & "ファイルサイズ：" & Format(cqyc.FileSize, "###,###,###,##0") & "Byte" & Chr(&HD) & Chr(&HA)
+                                MB = MB & "ファイルサイズ：" & Format(LogRec.FileSize, "###,###,###,##0") & "Byte" & Chr(&HD) & Chr(&HA)
                                 ' A size above 0 labels the path as a file name, otherwise as a
                                 ' folder name.
-                                If cqyc.FileSize > 0 Then
+                                If LogRec.FileSize > 0 Then
                                     MB = MB & "ファイル名："
                                 Else
                                     MB = MB & "ディレクトリ名："
                                 End If
-                                MB = MB & cqyc.FileName & Chr(&HD) & Chr(&HA)
-                                MB = MB & "監視パス：" & cqyc.TargetPath & Chr(&HD) & Chr(&HA)
-                                If cqyc.TargetKind = True Then
+                                MB = MB & LogRec.FileName & Chr(&HD) & Chr(&HA)
+                                MB = MB & "監視パス：" & LogRec.TargetPath & Chr(&HD) & Chr(&HA)
+                                If LogRec.TargetKind = True Then
                                     MB = MB & "監視対象種別=ファイル" & Chr(&HD) & Chr(&HA)
                                 Else
                                     MB = MB & "監視対象種別=ディレクトリ" & Chr(&HD) & Chr(&HA)
                                 End If
                             Case "C"
                                 MB = MB & "作成" & Chr(&HD) & Chr(&HA)
-                                MB = MB & "改竄検知日時：" & cqyc.OperationDate.ToString & Chr(&HD) & Chr(&HA)
-                                MB = MB & "作成日時:" & cqyc.CreateDate.ToString & Chr(&HD) & Chr(&HA)
-                                MB = MB & "最終更新日時：" & cqyc.UpdateDate.ToString & Chr(&HD) & Chr(&HA)
-                                MB = MB & "ファイルサイズ：" & Format(cqyc.FileSize, "###,###,###,##0") & "Byte" & Chr(&HD) & Chr(&HA)
-                                If cqyc.FileSize > 0 Then
+                                MB = MB & "改竄検知日時：" & LogRec.OperationDate.ToString & Chr(&HD) & Chr(&HA)
+                                MB = MB & "作成日時:" & LogRec.CreateDate.ToString & Chr(&HD) & Chr(&HA)
+                                MB = MB & "最終更新日時：" & LogRec.UpdateDate.ToString & Chr(&HD) & Chr(&HA)
+                                MB = MB & "ファイルサイズ：" & Format(LogRec.FileSize, "###,###,###,##0") & "Byte" & Chr(&HD) & Chr(&HA)
+                                If LogRec.FileSize > 0 Then
                                     MB = MB & "ファイル名："
                                 Else
                                     MB = MB & "ディレクトリ名："
                                 End If
-                                MB = MB & cqyc.FileName & Chr(&HD) & Chr(&HA)
-                                MB = MB & "監視パス：" & cqyc.TargetPath & Chr(&HD) & Chr(&HA)
-                                If cqyc.TargetKind = True Then
+                                MB = MB & LogRec.FileName & Chr(&HD) & Chr(&HA)
+                                MB = MB & "監視パス：" & LogRec.TargetPath & Chr(&HD) & Chr(&HA)
+                                If LogRec.TargetKind = True Then
                                     MB = MB & "監視対象種別=ファイル" & Chr(&HD) & Chr(&HA)
                                 Else
                                     MB = MB & "監視対象種別=ディレクトリ" & Chr(&HD) & Chr(&HA)
                                 End If
                             Case "D"
                                 MB = MB & "削除" & Chr(&HD) & Chr(&HA)
-                                MB = MB & "改竄検知日時：" & cqyc.OperationDate.ToString & Chr(&HD) & Chr(&HA)
-                                MB = MB & "削除日時:" & cqyc.DeleteDate.ToString & Chr(&HD) & Chr(&HA)
+                                MB = MB & "改竄検知日時：" & LogRec.OperationDate.ToString & Chr(&HD) & Chr(&HA)
+                                MB = MB & "削除日時:" & LogRec.DeleteDate.ToString & Chr(&HD) & Chr(&HA)
                                 MB = MB & "ファイル名(ディレクトリ名)："
-                                MB = MB & cqyc.FileName & Chr(&HD) & Chr(&HA)
-                                MB = MB & "監視パス：" & cqyc.TargetPath & Chr(&HD) & Chr(&HA)
-                                If cqyc.TargetKind = True Then
+                                MB = MB & LogRec.FileName & Chr(&HD) & Chr(&HA)
+                                MB = MB & "監視パス：" & LogRec.TargetPath & Chr(&HD) & Chr(&HA)
+                                If LogRec.TargetKind = True Then
                                     MB = MB & "監視対象種別=ファイル" & Chr(&HD) & Chr(&HA)
                                 Else
                                     MB = MB & "監視対象種別=ディレクトリ" & Chr(&HD) & Chr(&HA)
                                 End If
                             Case "Y" 'Falsification Watcherワークエリアの改竄
                                 MB = MB & "Falsification Watcherワークエリア改竄" & Chr(&HD) & Chr(&HA)
-                                MB = MB & "改竄検知日時：" & cqyc.OperationDate.ToString & Chr(&HD) & Chr(&HA)
+                                MB = MB & "改竄検知日時：" & LogRec.OperationDate.ToString & Chr(&HD) & Chr(&HA)
                         End Select
                         myMessage.From = New MailAddress(MailInfo.SenderAddr, MailInfo.SenderName)
                         myMessage.Subject = "Falsification Watcher Mail"
@@ -1724,107 +1724,107 @@ Module fwWatcher
     ''' Any database failure ends the process.
     ''' </summary>
     Private Sub RLogWrite(ByVal SE As RenamedEventArgs, ByVal SETm As DateTime, ByVal Stgt As ListInfo_STR, ByVal Sw As Boolean)
-        Dim cqyc As AccessInfo_Str
+        Dim LogRec As AccessInfo_Str
         '
         If DBAccessAllow = False Then
             Exit Sub
         End If
-        cqyc.Kind = "X"
-        cqyc.FileName = ""
-        cqyc.NewFileName = ""
+        LogRec.Kind = "X"
+        LogRec.FileName = ""
+        LogRec.NewFileName = ""
         '
         Dim FPC As String = SE.FullPath
         Dim bFPC As String = SE.OldFullPath
 
         ' Update
-        cqyc.Kind = "R"
+        LogRec.Kind = "R"
         ' Times and size are read from the new path after the rename.
-        cqyc.CreateDate = File.GetCreationTime(FPC)
-        cqyc.UpdateDate = File.GetLastWriteTime(FPC)
-        cqyc.DeleteDate = Now
-        cqyc.FileName = bFPC
-        cqyc.NewFileName = FPC
-        cqyc.FileSize = 0
+        LogRec.CreateDate = File.GetCreationTime(FPC)
+        LogRec.UpdateDate = File.GetLastWriteTime(FPC)
+        LogRec.DeleteDate = Now
+        LogRec.FileName = bFPC
+        LogRec.NewFileName = FPC
+        LogRec.FileSize = 0
         '
         Dim dir1 As FileInfo = New FileInfo(FPC)
         Try
-            cqyc.FileSize = dir1.Length		' ファイルの長さを取得
+            LogRec.FileSize = dir1.Length		' ファイルの長さを取得
         Catch ex As Exception
         End Try
         dir1 = Nothing
         '
-        If SETm < cqyc.CreateDate Then
-            SETm = cqyc.CreateDate
+        If SETm < LogRec.CreateDate Then
+            SETm = LogRec.CreateDate
         End If
-        If SETm < cqyc.UpdateDate Then
-            SETm = cqyc.UpdateDate
+        If SETm < LogRec.UpdateDate Then
+            SETm = LogRec.UpdateDate
         End If
         '
-        If cqyc.Kind <> "X" Then
+        If LogRec.Kind <> "X" Then
             ' ファイルテーブルの更新
-            cqyc.IR = 0
-            cqyc.DR = Now
-            cqyc.BR = False
-            cqyc.SR1 = ""
-            cqyc.SR2 = ""
-            cqyc.TargetPath = Stgt.TargetPath
-            cqyc.WatchTarget = Stgt.Status
-            cqyc.TargetKind = Stgt.Kind
-            cqyc.OperationDate = SETm
+            LogRec.IR = 0
+            LogRec.DR = Now
+            LogRec.BR = False
+            LogRec.SR1 = ""
+            LogRec.SR2 = ""
+            LogRec.TargetPath = Stgt.TargetPath
+            LogRec.WatchTarget = Stgt.Status
+            LogRec.TargetKind = Stgt.Kind
+            LogRec.OperationDate = SETm
             '
             Dim colname As String
             Dim colval As String
             '
             colname = "Kind, CreateDate, UpdateDate, DeleteDate, FileName, FileSize, NewFileName, TargetPath, WatchTarget, TargetKind, IR, DR, BR, SR1, SR2, OperationDate"
-            colval = "'" & cqyc.Kind & "', "
-            colval = colval & "'" & Format(cqyc.CreateDate, "") & "', "
-            colval = colval & "'" & Format(cqyc.UpdateDate, "") & "', "
-            colval = colval & "'" & Format(cqyc.DeleteDate, "") & "', "
+            colval = "'" & LogRec.Kind & "', "
+            colval = colval & "'" & Format(LogRec.CreateDate, "") & "', "
+            colval = colval & "'" & Format(LogRec.UpdateDate, "") & "', "
+            colval = colval & "'" & Format(LogRec.DeleteDate, "") & "', "
             '
-            If cqyc.FileName <> "" Then
-                colval = colval & "'" & Replace(cqyc.FileName, "'", "''") & "', "
+            If LogRec.FileName <> "" Then
+                colval = colval & "'" & Replace(LogRec.FileName, "'", "''") & "', "
             Else
                 colval = colval & "NULL, "
             End If
-            colval = colval & cqyc.FileSize.ToString & ", "
-            If cqyc.NewFileName <> "" Then
-                colval = colval & "'" & Replace(cqyc.NewFileName, "'", "''") & "', "
+            colval = colval & LogRec.FileSize.ToString & ", "
+            If LogRec.NewFileName <> "" Then
+                colval = colval & "'" & Replace(LogRec.NewFileName, "'", "''") & "', "
             Else
                 colval = colval & "NULL, "
             End If
-            If cqyc.TargetPath <> "" Then
-                colval = colval & "'" & Replace(cqyc.TargetPath, "'", "''") & "', "
+            If LogRec.TargetPath <> "" Then
+                colval = colval & "'" & Replace(LogRec.TargetPath, "'", "''") & "', "
             Else
                 colval = colval & "NULL, "
             End If
-            If cqyc.WatchTarget = True Then
+            If LogRec.WatchTarget = True Then
                 colval = colval & "TRUE, "
             Else
                 colval = colval & "FALSE, "
             End If
-            If cqyc.TargetKind = True Then
+            If LogRec.TargetKind = True Then
                 colval = colval & "TRUE, "
             Else
                 colval = colval & "FALSE, "
             End If
-            colval = colval & cqyc.IR.ToString & ", "
-            colval = colval & "'" & Format(cqyc.DR, "") & "', "
-            If cqyc.BR = True Then
+            colval = colval & LogRec.IR.ToString & ", "
+            colval = colval & "'" & Format(LogRec.DR, "") & "', "
+            If LogRec.BR = True Then
                 colval = colval & "TRUE, "
             Else
                 colval = colval & "FALSE, "
             End If
-            If cqyc.SR1 <> "" Then
-                colval = colval & "'" & cqyc.SR1 & "', "
+            If LogRec.SR1 <> "" Then
+                colval = colval & "'" & LogRec.SR1 & "', "
             Else
                 colval = colval & "NULL, "
             End If
-            If cqyc.SR2 <> "" Then
-                colval = colval & "'" & cqyc.SR2 & "', "
+            If LogRec.SR2 <> "" Then
+                colval = colval & "'" & LogRec.SR2 & "', "
             Else
                 colval = colval & "NULL, "
             End If
-            colval = colval & "'" & Format(cqyc.OperationDate, "") & "'"
+            colval = colval & "'" & Format(LogRec.OperationDate, "") & "'"
             '
             DBMtx.WaitOne()
             If DBFunctionFw.DBOpen(cn3, LogfileName, DBPath, "300") = False Then
@@ -1842,8 +1842,8 @@ Module fwWatcher
             If P_Exe = True Then
                 Try
                     Dim exitSw As Boolean
-                    Param = cqyc.OperationDate.ToString & Chr(&H9) & cqyc.Kind & Chr(&H9) & cqyc.CreateDate.ToString & Chr(&H9) & cqyc.UpdateDate.ToString & Chr(&H9) & cqyc.DeleteDate.ToString & Chr(&H9) & QuoteArg(cqyc.FileName) & Chr(&H9) & cqyc.FileSize.ToString & Chr(&H9) & QuoteArg(cqyc.NewFileName) & Chr(&H9) & QuoteArg(cqyc.TargetPath) & Chr(&H9)
-                    If cqyc.TargetKind = True Then
+                    Param = LogRec.OperationDate.ToString & Chr(&H9) & LogRec.Kind & Chr(&H9) & LogRec.CreateDate.ToString & Chr(&H9) & LogRec.UpdateDate.ToString & Chr(&H9) & LogRec.DeleteDate.ToString & Chr(&H9) & QuoteArg(LogRec.FileName) & Chr(&H9) & LogRec.FileSize.ToString & Chr(&H9) & QuoteArg(LogRec.NewFileName) & Chr(&H9) & QuoteArg(LogRec.TargetPath) & Chr(&H9)
+                    If LogRec.TargetKind = True Then
                         Param = Param & "File"
                     Else
                         Param = Param & "Dir"
@@ -1900,20 +1900,20 @@ Module fwWatcher
                     If Cnt = True Then
                         MB = "改竄種別："
                         MB = MB & "ファイル名変更" & Chr(&HD) & Chr(&HA)
-                        MB = MB & "改竄検知日時：" & cqyc.OperationDate.ToString & Chr(&HD) & Chr(&HA)
-                        MB = MB & "作成日時:" & cqyc.CreateDate.ToString & Chr(&HD) & Chr(&HA)
-                        MB = MB & "最終更新日時：" & cqyc.UpdateDate.ToString & Chr(&HD) & Chr(&HA)
-                        MB = MB & "ファイルサイズ：" & Format(cqyc.FileSize, "###,###,###,##0") & "Byte" & Chr(&HD) & Chr(&HA)
-                        If cqyc.FileSize > 0 Then
+                        MB = MB & "改竄検知日時：" & LogRec.OperationDate.ToString & Chr(&HD) & Chr(&HA)
+                        MB = MB & "作成日時:" & LogRec.CreateDate.ToString & Chr(&HD) & Chr(&HA)
+                        MB = MB & "最終更新日時：" & LogRec.UpdateDate.ToString & Chr(&HD) & Chr(&HA)
+                        MB = MB & "ファイルサイズ：" & Format(LogRec.FileSize, "###,###,###,##0") & "Byte" & Chr(&HD) & Chr(&HA)
+                        If LogRec.FileSize > 0 Then
                             MB = MB & "ファイル名："
                         Else
                             MB = MB & "ディレクトリ名："
                         End If
                         ' The new name follows on its own line after an arrow, so the mail shows
                         ' the old and new paths together.
-                        MB = MB & cqyc.FileName & Chr(&HD) & Chr(&HA) & "　　　　　→" & cqyc.NewFileName & Chr(&HD) & Chr(&HA)
-                        MB = MB & "監視パス：" & cqyc.TargetPath & Chr(&HD) & Chr(&HA)
-                        If cqyc.TargetKind = True Then
+                        MB = MB & LogRec.FileName & Chr(&HD) & Chr(&HA) & "　　　　　→" & LogRec.NewFileName & Chr(&HD) & Chr(&HA)
+                        MB = MB & "監視パス：" & LogRec.TargetPath & Chr(&HD) & Chr(&HA)
+                        If LogRec.TargetKind = True Then
                             MB = MB & "監視対象種別=ファイル" & Chr(&HD) & Chr(&HA)
                         Else
                             MB = MB & "監視対象種別=ディレクトリ" & Chr(&HD) & Chr(&HA)
@@ -1940,27 +1940,27 @@ Module fwWatcher
     ''' DBAccessAllow.
     ''' </summary>
     Private Sub LogWriteDummy(ByVal SE As FileSystemEventArgs, ByVal SETm As DateTime, ByVal Stgt As ListInfo_STR, ByVal Sw As Boolean)
-        Dim cqyc As AccessInfo_Str
+        Dim LogRec As AccessInfo_Str
         Dim FPC As String
         Dim bFPC As String
-        Dim szx As String
+        Dim ExeParam As String
         '
-        cqyc.Kind = "X"
-        cqyc.FileName = ""
-        cqyc.NewFileName = ""
+        LogRec.Kind = "X"
+        LogRec.FileName = ""
+        LogRec.NewFileName = ""
         '
         If Sw = True Then
         Else
             ' ワークエリア保存
             FPC = ""
             bFPC = ""
-            cqyc.Kind = "Y"
-            cqyc.CreateDate = Now
-            cqyc.UpdateDate = Now
-            cqyc.DeleteDate = Now
-            cqyc.FileName = "Falsification Watcherワークエリア"
-            cqyc.NewFileName = "Falsification Watcherワークエリア"
-            cqyc.FileSize = 0
+            LogRec.Kind = "Y"
+            LogRec.CreateDate = Now
+            LogRec.UpdateDate = Now
+            LogRec.DeleteDate = Now
+            LogRec.FileName = "Falsification Watcherワークエリア"
+            LogRec.NewFileName = "Falsification Watcherワークエリア"
+            LogRec.FileSize = 0
             SETm = Now
             Stgt.TargetPath = ""
             Stgt.Status = False
@@ -1968,71 +1968,71 @@ Module fwWatcher
         End If
         '
         '
-        If cqyc.Kind <> "X" Then
+        If LogRec.Kind <> "X" Then
             ' ファイルテーブルの更新
-            cqyc.IR = 0
-            cqyc.DR = Now
-            cqyc.BR = False
-            cqyc.SR1 = ""
-            cqyc.SR2 = ""
-            cqyc.TargetPath = Stgt.TargetPath
-            cqyc.WatchTarget = Stgt.Status
-            cqyc.TargetKind = Stgt.Kind
-            cqyc.OperationDate = SETm
+            LogRec.IR = 0
+            LogRec.DR = Now
+            LogRec.BR = False
+            LogRec.SR1 = ""
+            LogRec.SR2 = ""
+            LogRec.TargetPath = Stgt.TargetPath
+            LogRec.WatchTarget = Stgt.Status
+            LogRec.TargetKind = Stgt.Kind
+            LogRec.OperationDate = SETm
             '
             Dim colname As String
             Dim colval As String
             '
             colname = "Kind, CreateDate, UpdateDate, DeleteDate, FileName, FileSize, NewFileName, TargetPath, WatchTarget, TargetKind, IR, DR, BR, SR1, SR2, OperationDate"
-            colval = "'" & cqyc.Kind & "', "
-            colval = colval & "'" & Format(cqyc.CreateDate, "") & "', "
-            colval = colval & "'" & Format(cqyc.UpdateDate, "") & "', "
-            colval = colval & "'" & Format(cqyc.DeleteDate, "") & "', "
+            colval = "'" & LogRec.Kind & "', "
+            colval = colval & "'" & Format(LogRec.CreateDate, "") & "', "
+            colval = colval & "'" & Format(LogRec.UpdateDate, "") & "', "
+            colval = colval & "'" & Format(LogRec.DeleteDate, "") & "', "
             '
-            If cqyc.FileName <> "" Then
-                colval = colval & "'" & Replace(cqyc.FileName, "'", "''") & "', "
+            If LogRec.FileName <> "" Then
+                colval = colval & "'" & Replace(LogRec.FileName, "'", "''") & "', "
             Else
                 colval = colval & "NULL, "
             End If
-            colval = colval & cqyc.FileSize.ToString & ", "
-            If cqyc.NewFileName <> "" Then
-                colval = colval & "'" & Replace(cqyc.NewFileName, "'", "''") & "', "
+            colval = colval & LogRec.FileSize.ToString & ", "
+            If LogRec.NewFileName <> "" Then
+                colval = colval & "'" & Replace(LogRec.NewFileName, "'", "''") & "', "
             Else
                 colval = colval & "NULL, "
             End If
-            If cqyc.TargetPath <> "" Then
-                colval = colval & "'" & Replace(cqyc.TargetPath, "'", "''") & "', "
+            If LogRec.TargetPath <> "" Then
+                colval = colval & "'" & Replace(LogRec.TargetPath, "'", "''") & "', "
             Else
                 colval = colval & "NULL, "
             End If
-            If cqyc.WatchTarget = True Then
+            If LogRec.WatchTarget = True Then
                 colval = colval & "TRUE, "
             Else
                 colval = colval & "FALSE, "
             End If
-            If cqyc.TargetKind = True Then
+            If LogRec.TargetKind = True Then
                 colval = colval & "TRUE, "
             Else
                 colval = colval & "FALSE, "
             End If
-            colval = colval & cqyc.IR.ToString & ", "
-            colval = colval & "'" & Format(cqyc.DR, "") & "', "
-            If cqyc.BR = True Then
+            colval = colval & LogRec.IR.ToString & ", "
+            colval = colval & "'" & Format(LogRec.DR, "") & "', "
+            If LogRec.BR = True Then
                 colval = colval & "TRUE, "
             Else
                 colval = colval & "FALSE, "
             End If
-            If cqyc.SR1 <> "" Then
-                colval = colval & "'" & cqyc.SR1 & "', "
+            If LogRec.SR1 <> "" Then
+                colval = colval & "'" & LogRec.SR1 & "', "
             Else
                 colval = colval & "NULL, "
             End If
-            If cqyc.SR2 <> "" Then
-                colval = colval & "'" & cqyc.SR2 & "', "
+            If LogRec.SR2 <> "" Then
+                colval = colval & "'" & LogRec.SR2 & "', "
             Else
                 colval = colval & "NULL, "
             End If
-            colval = colval & "'" & Format(cqyc.OperationDate, "") & "'"
+            colval = colval & "'" & Format(LogRec.OperationDate, "") & "'"
             '
             DBMtx.WaitOne()
             If DBFunctionFw.DBOpen(cn3, LogfileName, DBPath, "300") = False Then
@@ -2050,13 +2050,13 @@ Module fwWatcher
             ' Write Event Log
             If P_Exe = True Then
                 Try
-                    szx = cqyc.OperationDate.ToString & Chr(&H9) & cqyc.Kind & Chr(&H9) & cqyc.CreateDate.ToString & Chr(&H9) & cqyc.UpdateDate.ToString & Chr(&H9) & cqyc.DeleteDate.ToString & Chr(&H9) & QuoteArg(cqyc.FileName) & Chr(&H9) & cqyc.FileSize.ToString & Chr(&H9) & QuoteArg(cqyc.NewFileName) & Chr(&H9) & QuoteArg(cqyc.TargetPath) & Chr(&H9)
-                    If cqyc.TargetKind = True Then
-                        szx = szx & "File"
+                    ExeParam = LogRec.OperationDate.ToString & Chr(&H9) & LogRec.Kind & Chr(&H9) & LogRec.CreateDate.ToString & Chr(&H9) & LogRec.UpdateDate.ToString & Chr(&H9) & LogRec.DeleteDate.ToString & Chr(&H9) & QuoteArg(LogRec.FileName) & Chr(&H9) & LogRec.FileSize.ToString & Chr(&H9) & QuoteArg(LogRec.NewFileName) & Chr(&H9) & QuoteArg(LogRec.TargetPath) & Chr(&H9)
+                    If LogRec.TargetKind = True Then
+                        ExeParam = ExeParam & "File"
                     Else
-                        szx = szx & "Dir"
+                        ExeParam = ExeParam & "Dir"
                     End If
-                    Process.Start(P_Path, szx)
+                    Process.Start(P_Path, ExeParam)
                 Catch ex As Exception
                 End Try
             End If
@@ -2090,7 +2090,7 @@ Module fwWatcher
                     If Cnt = True Then
                         MB = "改竄種別："
                         MB = MB & "Falsification Watcherワークエリア改竄" & Chr(&HD) & Chr(&HA)
-                        MB = MB & "改竄検知日時：" & cqyc.OperationDate.ToString & Chr(&HD) & Chr(&HA)
+                        MB = MB & "改竄検知日時：" & LogRec.OperationDate.ToString & Chr(&HD) & Chr(&HA)
                         myMessage.From = New MailAddress(MailInfo.SenderAddr, MailInfo.SenderName)
                         myMessage.Subject = "Falsification Watcher Mail"
                         myMessage.Body = MB
