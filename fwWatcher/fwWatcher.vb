@@ -101,13 +101,12 @@ Module fwWatcher
     ''' </summary>
     <STAThread()> _
     Public Sub main()
-        Dim reader As System.Configuration.AppSettingsReader = New System.Configuration.AppSettingsReader()
         Dim Pd1() As Process
         Dim Total As Integer
         Dim rst As Integer
 
-        ' GetProcessesByName includes this process, so UBound is 0 when it runs alone. With one
-        ' other instance there are two entries and UBound is 1.
+        ' The processes running this program include this one, so UBound is 0 when it runs alone.
+        ' With one other instance there are two entries and UBound is 1.
         Pd1 = Array.FindAll(Process.GetProcesses(), Function(P) ProgramName(P) = Process.GetCurrentProcess.ProcessName)
         Total = UBound(Pd1)
         If Total <> 0 Then
@@ -420,11 +419,10 @@ Module fwWatcher
             ReDim ListInfo(rc)
             ListInfoCnt = rc
 
-            For i = 1 To rc
+            For Ai = 1 To rc
                 If DBFunctionFw.RecordGet(cn2, cmd22, dr22, DBName, "ListInfo", "", Fn, "202") = False Then
                     End
                 End If
-                Dim Ai As Integer = i
                 ' Columns read: 0 is the target path, 1 the active flag, 2 the kind (True for a
                 ' file, False for a folder) and 6 Tno.
                 ListInfo(Ai).TargetPath = dr22.GetString(0)
@@ -452,7 +450,7 @@ Module fwWatcher
                     If ListInfo(Ai).Status = True Then
 
                         ThreadMtx.WaitOne()
-                        ListInfoWk = ListInfo(i)
+                        ListInfoWk = ListInfo(Ai)
                         ThreadMtx.ReleaseMutex()
                         ' The first active, existing target triggers the one-off work. It reads
                         ' MailInfo and Program_Info, starts EventMove, and writes the REG26 value
@@ -557,7 +555,7 @@ Module fwWatcher
                         Kansizumi = True
                     End If
                 End If
-            Next i
+            Next Ai
             ' When no active target covers the main database path, the database file is added as
             ' an extra file target, so its changes get logged. The test is a plain substring
             ' match: an active target "C:\Prog" counts as covering
@@ -565,15 +563,14 @@ Module fwWatcher
             If related = True Then
                 Dim SelfW As Boolean
                 SelfW = False
-                For i = 1 To rc
-                    Dim Ai As Integer = i
+                For Ai = 1 To rc
                     If ListInfo(Ai).Status = True Then
                         If DBFullPath.Contains(ListInfo(Ai).TargetPath) = True Then
                             SelfW = True
                             Exit For
                         End If
                     End If
-                Next i
+                Next Ai
                 If SelfW = False Then
                     With ListInfoWk
                         ThreadMtx.WaitOne()
@@ -723,8 +720,7 @@ Module fwWatcher
             ' Matching uses case-sensitive substring tests, so a folder target "C:\data" also
             ' matches "C:\database\x.txt". The first entry that matches decides the target
             ' recorded.
-            For i = 1 To ListInfoCnt
-                Dim Ai As Integer = i
+            For Ai = 1 To ListInfoCnt
                 Select Case e.ChangeType
                     Case IO.WatcherChangeTypes.Created
                         ' Created counts only for folder targets whose path is contained in the
@@ -763,12 +759,12 @@ Module fwWatcher
                             If FP = ListInfo(Ai).TargetPath Then
                                 Fl = True
                             End If
-                            If ListInfo(i).TargetPath.Contains(FP) = True Then
+                            If ListInfo(Ai).TargetPath.Contains(FP) = True Then
                                 Fl = True
                             End If
                         Else
                             ' ディレクトリ単位
-                            If FP.Contains(ListInfo(i).TargetPath) = True Then
+                            If FP.Contains(ListInfo(Ai).TargetPath) = True Then
                                 Fl = True
                             End If
                             If ListInfo(Ai).TargetPath.Contains(FP) = True Then
@@ -777,10 +773,10 @@ Module fwWatcher
                         End If
                 End Select
                 If Fl = True Then
-                    Fn = i
+                    Fn = Ai
                     Exit For
                 End If
-            Next i
+            Next Ai
         End If
 
         If Fl = True Then
@@ -834,8 +830,7 @@ Module fwWatcher
         Fl = False
         '
         If ListInfoCnt > 0 Then
-            For i = 1 To ListInfoCnt
-                Dim Ai As Integer = i
+            For Ai = 1 To ListInfoCnt
                 If ListInfo(Ai).Kind = True Then
                     ' ファイル単位
                     If bfp = ListInfo(Ai).TargetPath Then
@@ -855,10 +850,10 @@ Module fwWatcher
                 End If
                 '
                 If Fl = True Then
-                    Fn = i
+                    Fn = Ai
                     Exit For
                 End If
-            Next i
+            Next Ai
         End If
         '
         If Fl = True Then
@@ -2164,7 +2159,6 @@ Module fwWatcher
     ''' Afterwards it waits up to 10 × 100 ms for the check to agree.
     ''' </summary>
     Public Sub ProcessFork(ByVal Fork As Boolean, ByVal Dvn As String, ByVal ExeName As String)
-        Dim PrbAr As Process
         Dim Ai As Integer
         Dim ret As Boolean
         Dim PID As Integer
@@ -2172,7 +2166,7 @@ Module fwWatcher
         ret = ProcessAliveCheck(ExeName, ExeName.Length, PID)
         If ret <> Fork Then
             If Fork = True Then
-                PrbAr = Process.Start(Dvn)
+                Process.Start(Dvn)
             Else
                 Dim PrA As Process
                 ' A failure to find or kill the process jumps straight to the wait below.
