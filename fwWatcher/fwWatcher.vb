@@ -66,8 +66,7 @@ Module fwWatcher
     Public RSendSaveData2 As String()
     Public RSendSaveSize As Integer
     ''' <summary>
-    ''' RMaxSSS is both the growth step of the rename queue and, read as milliseconds, the 100 ms
-    ''' polling delay in EndProcess, LogWrite, RLogWrite and ProcessFork.
+    ''' The growth step of the rename queue, as MaxSSS is of the event queue.
     ''' </summary>
     Public Const RMaxSSS As Integer = 100
     ''' <summary>
@@ -354,7 +353,7 @@ Module fwWatcher
                 End
             End If
             DBAccessMtx.ReleaseMutex()
-            Thread.Sleep(RMaxSSS)
+            Thread.Sleep(100)
         Loop
     End Sub
     ''' <summary>
@@ -1600,7 +1599,7 @@ Module fwWatcher
                             exitSw = True
                         End If
                         P_ExeMtx.ReleaseMutex()
-                        Thread.Sleep(RMaxSSS)
+                        Thread.Sleep(100)
                     Loop While exitSw = False
                 Catch ex As Exception
                 End Try
@@ -1856,7 +1855,7 @@ Module fwWatcher
                             exitSw = True
                         End If
                         P_ExeMtx.ReleaseMutex()
-                        Thread.Sleep(RMaxSSS)
+                        Thread.Sleep(100)
                     Loop While exitSw = False
                 Catch ex As Exception
                 End Try
@@ -2182,7 +2181,7 @@ stp:
                 If ret = Fork Then
                     Exit For
                 End If
-                Thread.Sleep(RMaxSSS)
+                Thread.Sleep(100)
             Next Ai
 
         End If
