@@ -37,7 +37,7 @@ Module RegAccess7
         Try
             Dim BufferString As String
 
-            BufferString = Space(CLng(255))
+            BufferString = Space(255)
 
             GetPrivateProfileString(ApName, KeyName, Defaults, BufferString, Len(BufferString), Filename)
 
